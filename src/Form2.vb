@@ -1,0 +1,4 @@
+Public Class Form2
+    Inherits Form
+
+End Class

@@ -1,0 +1,60 @@
+Imports DDR_Score_Manager_For_Windows
+
+' The shipped chart list and score sheet, and the settings-file helpers of Data_IO, as the
+' program's start uses them. The shipped data is copied beside the test assembly.
+Public Class DataFileTests
+
+    Public Sub New()
+        Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
+    End Sub
+
+    <Fact>
+    Public Sub ChartListAndDefaultSheetLoadFromTheShippedFiles()
+        Dim charts As DataTable = Load_Fumen_List()
+        Dim sheet As DataTable = Load_Score_Base_List(0, "_default")
+
+        Assert.True(charts.Rows.Count >= 4)
+        Assert.Equal(charts.Rows.Count, sheet.Rows.Count)
+        Dim levels As Integer = 0
+        For Each row As DataRow In charts.Rows
+            Assert.Equal(32, CStr(row("ID")).Length)
+            Assert.InRange(CInt(row("Ver")), 1, 18)
+            For Each col As String In {"bSP", "BSP", "DSP", "ESP", "CSP", "BDP", "DDP", "EDP", "CDP"}
+                If CInt(row("Level_" & col)) > 0 Then levels += 1
+            Next
+            Assert.Single(sheet.Select("ID = '" & CStr(row("ID")) & "'"))
+        Next
+        ' Skill_Attack reads the 30 best charts.
+        Assert.True(levels >= 30)
+        Assert.Equal(29, sheet.Columns.Count)
+    End Sub
+
+    <Fact>
+    Public Sub IniTableReadsUpdatesAndSavesARoundTrip()
+        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".ini")
+        Try
+            ' A missing file is created empty, and only the bare columns come back.
+            Dim empty As DataTable = INI_READ2(path, New DataTable)
+            Assert.True(IO.File.Exists(path))
+            Assert.Equal(0, empty.Rows.Count)
+            Assert.Equal(3, empty.Columns.Count)
+
+            IO.File.WriteAllText(path, "[SCORE]" & vbCrLf & "MAX=1000000" & vbCrLf & "MIN=" & vbCrLf & "[SORT]" & vbCrLf & "SORT=a=b")
+            Dim dt As DataTable = INI_READ2(path, New DataTable)
+            Assert.Equal("1000000", INI_DATA_READ(dt, "SCORE", "MAX", "0"))
+            ' An empty value gives the default; a value keeps what follows the first "=".
+            Assert.Equal("7", INI_DATA_READ(dt, "SCORE", "MIN", "7"))
+            Assert.Equal("a=b", INI_DATA_READ(dt, "SORT", "SORT", ""))
+            ' A missing row throws.
+            Assert.ThrowsAny(Of Exception)(Sub() INI_DATA_READ(dt, "SCORE", "AVG", "0"))
+            Assert.ThrowsAny(Of Exception)(Sub() INI_DATA_UPDATE(dt, "SCORE", "AVG", "0"))
+
+            INI_DATA_UPDATE(dt, "SCORE", "MIN", "500")
+            INI_DATA_SAVE(dt, path)
+            Assert.Equal("[SCORE]" & vbCrLf & "MAX=1000000" & vbCrLf & "MIN=500" & vbCrLf & "[SORT]" & vbCrLf & "SORT=a=b", IO.File.ReadAllText(path))
+        Finally
+            IO.File.Delete(path)
+        End Try
+    End Sub
+
+End Class
