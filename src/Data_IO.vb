@@ -35,7 +35,7 @@ Module Data_IO
 
         ' Defaults are written only when the file is absent, so values already saved are never
         ' overwritten here.
-        If System.IO.File.Exists("filter_setting\デフォルト.ini") = False Then
+        If System.IO.File.Exists(System.IO.Path.Combine("filter_setting", "デフォルト.ini")) = False Then
             For I = 0 To 1
                 ini.WriteProfileString("SPDP", I, "1")
             Next
@@ -50,7 +50,7 @@ Module Data_IO
             Next
             ini.WriteProfileString("FUMEN", "ALL", "1")
 
-            For I = 0 To 16
+            For I = 0 To 17
                 ini.WriteProfileString("VER", I, "1")
             Next
             ini.WriteProfileString("VER", "ALL", "1")
@@ -100,6 +100,7 @@ Module Data_IO
             ini.WriteProfileString("ACCOUNT_DATA", "ID", "")
             ini.WriteProfileString("ACCOUNT_DATA", "PASS", "")
             ini.WriteProfileString("ACCOUNT_DATA", "SkillAttack", "")
+            ini.WriteProfileString("FILTER", "filename", "デフォルト.ini")
 
         End If
 
@@ -125,7 +126,7 @@ Module Data_IO
         ' if the target already exists.
         For I = 0 To 10
             If Not (DDR_CODE(I) = "") Then
-                If System.IO.File.Exists(ExePath & "\score\" & DDR_CODE(I) & ".csv") Then
+                If System.IO.File.Exists(System.IO.Path.Combine(ExePath, "score", DDR_CODE(I) & ".csv")) Then
                 Else
                     MsgBox("該当IDのスコアリストが見つかりません。" & vbNewLine & "デフォルトcsvファイルからのコピーを試みます。")
                     System.IO.File.Copy("score\_default.csv", "score\" & DDR_CODE(I) & ".csv")
@@ -137,7 +138,7 @@ Module Data_IO
     End Sub
 
 
-    Private Function Check_DDR_CODE(str As String)
+    Private Function Check_DDR_CODE(ByRef str As String)
 
         ' Accepts an eight-character numeric entry or an empty one. InputBox returns an empty
         ' string on Cancel, so Cancel always ends the prompting.
@@ -147,8 +148,9 @@ Module Data_IO
 
         Else
             ' Every rejected entry opens a new prompt, so this recursion goes one level deeper for
-            ' each bad entry.
-            Return Check_DDR_CODE(InputBox("入力の書式が不正です。８桁の数字を入力してください。"))
+            ' each bad entry. The new entry replaces str, so the caller keeps the accepted one.
+            str = InputBox("入力の書式が不正です。８桁の数字を入力してください。")
+            Return Check_DDR_CODE(str)
         End If
 
     End Function
@@ -360,7 +362,10 @@ Module Data_IO
                 ' The buffer holds 1024 characters and one is kept back, so values longer than
                 ' 1023 characters come back cut short. The API returns the number of characters
                 ' copied. A stored empty value gives 0, so strDefault is returned instead.
-                Dim lngRst As Integer = GetPrivateProfileString(strAppName, strKeyName, strDefault, strVal, CType(strVal.Capacity - 1, UInt32), strIniFileName)
+                ' Declare passes String arguments by reference and copies them back; the file name
+                ' goes in parentheses as a copy, so that a name the copy-back can't keep whole (Mono
+                ' sizes it by characters, not UTF-8 bytes) leaves strIniFileName as it is.
+                Dim lngRst As Integer = GetPrivateProfileString(strAppName, strKeyName, strDefault, strVal, CType(strVal.Capacity - 1, UInt32), (strIniFileName))
                 If lngRst > 0 Then
                     '読み込み成功。読み込んだ文字列のエスケープを解除して返す。
                     Return ResetEscape(strVal.ToString)
@@ -387,7 +392,7 @@ Module Data_IO
                 ' 書き込むデータをエスケープ変換
                 Dim strData As String = SetEscape(strSet)
                 ' iniファイルへ書き込む
-                Dim lngRst As Integer = WritePrivateProfileString(strAppName, strKeyName, strData, strIniFileName)
+                Dim lngRst As Integer = WritePrivateProfileString(strAppName, strKeyName, strData, (strIniFileName))
                 ' WritePrivateProfileString returns nonzero on success.
                 If lngRst > 0 Then
                     ' 書き込み成功

@@ -965,10 +965,11 @@ Public Class Form1
 
             flg_isLoading = True
             INI_Road_USER_INFO()
+            INI_Road_FILTER_SETTING()
             DT_Setting = New DataTable
             DT_Setting = INI_READ2("settei.ini", DT_Setting)
             DT_Filter = New DataTable
-            DT_Filter = INI_READ2("filter_setting\" & INI_DATA_READ(DT_Setting, "FILTER", "filename", "デフォルト.ini"), DT_Filter)
+            DT_Filter = INI_READ2(System.IO.Path.Combine("filter_setting", INI_DATA_READ(DT_Setting, "FILTER", "filename", "デフォルト.ini")), DT_Filter)
 
             If DDR_CODE(0) = "" Then
                 MsgBox("DDRコードが登録されていないため、アプリケーションを起動できません。")
@@ -1127,7 +1128,7 @@ Public Class Form1
     '最新のアプリバージョンを調べ、更新されていればTrueを返す。
     Private Function App_Update() As Boolean
 
-        Dim rawsight As String = "https://files.example/updates/"
+        Dim rawsight As String = My.Settings.UpdateHost
 
         'リモートファイルをダウンロード
         Dim wc4 As New System.Net.WebClient()
@@ -1160,7 +1161,7 @@ Public Class Form1
 
     Private Sub Update_Fumen_List()
 
-        Dim rawsight As String = "https://files.example/updates/"
+        Dim rawsight As String = My.Settings.UpdateHost
 
         'リモートファイルをダウンロード
         Dim wc4 As New System.Net.WebClient()
@@ -1612,7 +1613,7 @@ Public Class Form1
     End Sub
 
     Public Sub Load_Preset(sender As Object, e As EventArgs)
-        Dim file_pass As String = "filter_setting\" & ComboBox_Preset.Text & ".ini"
+        Dim file_pass As String = System.IO.Path.Combine("filter_setting", ComboBox_Preset.Text & ".ini")
         DT_Filter = Nothing
         DT_Filter = New DataTable
         DT_Filter = INI_READ2(file_pass, DT_Filter)

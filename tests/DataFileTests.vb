@@ -57,4 +57,31 @@ Public Class DataFileTests
         End Try
     End Sub
 
+    ' ClsIni runs in the program's folder, where the kernel32 stand-in lies beside the exe.
+    <Fact>
+    Public Sub ClsIniKeepsEscapedValuesAndFindsKeysRegardlessOfCase()
+        Using run As New ProgramRun()
+            run.Run(GetType(DataFileTests), NameOf(ClsIniRoundTrip))
+        End Using
+    End Sub
+
+    Public Shared Sub ClsIniRoundTrip()
+        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString(), "settei.ini")
+        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(path))
+        Try
+            ' ClsIni gets its paths with a backslash, as ExePath & "\settei.ini".
+            Dim ini As New ClsIni(IO.Path.GetDirectoryName(path) & "\settei.ini")
+            Assert.True(ini.WriteProfileString("DDR-CODE", "MyCode", "1234"))
+            Assert.True(ini.WriteProfileString("SECTION2", "DATA1", "TEST-DATA-1=:;#AAA"))
+            Assert.True(ini.WriteProfileString("DDR-CODE", "MyCode", "12345678"))
+
+            Assert.Equal("TEST-DATA-1=:;#AAA", ini.GetProfileString("SECTION2", "DATA1", ""))
+            Assert.Equal("12345678", ini.GetProfileString("ddr-code", "MyCODE", ""))
+            Assert.Equal("none", ini.GetProfileString("DDR-CODE", "Rival1", "none"))
+            Assert.Equal("[DDR-CODE]" & vbCrLf & "MyCode=12345678" & vbCrLf & "[SECTION2]" & vbCrLf & "DATA1=TEST-DATA-1\=\:\;\#AAA" & vbCrLf, IO.File.ReadAllText(path))
+        Finally
+            IO.Directory.Delete(IO.Path.GetDirectoryName(path), True)
+        End Try
+    End Sub
+
 End Class

@@ -43,6 +43,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://files.example/updates/")>  _
+        Public ReadOnly Property UpdateHost() As String
+            Get
+                Return CType(Me("UpdateHost"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
