@@ -21,4 +21,4 @@ trap 'kill $sites' EXIT
 sed -i "s#<value>.*/updates/</value>#<value>http://127.0.0.1:$port/updates/</value>#" $out/DDR_Score_Manager_For_Windows.exe.config
 
 cd $out
-MONO_IOMAP=all mono DDR_Score_Manager_For_Windows.exe
+FONTCONFIG_FILE=$(realpath ../../../../stubs/fonts/fonts.conf) MONO_IOMAP=all mono DDR_Score_Manager_For_Windows.exe

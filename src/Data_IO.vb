@@ -121,16 +121,14 @@ Module Data_IO
             DancerName(I) = ini.GetProfileString("DancerName", "Rival" & I, "")
         Next
 
-        ' Index 0 is the player and 1 to 10 are the rivals. Exit For stops after the first copy,
-        ' so each call creates at most one missing score sheet. File.Copy without overwrite throws
-        ' if the target already exists.
+        ' Index 0 is the player and 1 to 10 are the rivals. Each missing score sheet is copied.
+        ' File.Copy without overwrite throws if the target already exists.
         For I = 0 To 10
             If Not (DDR_CODE(I) = "") Then
                 If System.IO.File.Exists(System.IO.Path.Combine(ExePath, "score", DDR_CODE(I) & ".csv")) Then
                 Else
                     MsgBox("該当IDのスコアリストが見つかりません。" & vbNewLine & "デフォルトcsvファイルからのコピーを試みます。")
                     System.IO.File.Copy("score\_default.csv", "score\" & DDR_CODE(I) & ".csv")
-                    Exit For
                 End If
             End If
         Next

@@ -172,6 +172,7 @@ Public Class Form1
 
         Menu_Rival = New ToolStripMenuItem
         Menu_Rival.Text = "ライバル"
+        MenuBar1.Items.Add(Menu_Rival)
 
     End Sub
 
@@ -335,8 +336,8 @@ Public Class Form1
 
         If dgv.Columns(e.ColumnIndex).Name = "Skill" Then
             If dgv("スキル対象", e.RowIndex).Value = True Then
-                e.CellStyle.ForeColor = Color.FromArgb(0, 255, 255, 100)
-                e.CellStyle.SelectionForeColor = Color.FromArgb(0, 255, 255, 0)
+                e.CellStyle.ForeColor = Color.FromArgb(255, 255, 255, 100)
+                e.CellStyle.SelectionForeColor = Color.FromArgb(255, 255, 255, 0)
             End If
         End If
     End Sub
@@ -1041,7 +1042,7 @@ Public Class Form1
 
             For Each Item As String In file_name_list
 
-                Dim preset_name As String = Item.Replace("filter_setting\", "").Replace(".ini", "")
+                Dim preset_name As String = System.IO.Path.GetFileNameWithoutExtension(Item)
                 If preset_name <> "Last" Then
                     ComboBox_Preset.Items.Add(preset_name)
                 End If

@@ -43,12 +43,13 @@ Module Image
 
     ' Colorパレットを生成する
     Sub Set_Color_Palet()
-        ' Only indices 0 to 4 are set, and index 5 keeps its default value.
-        Fumen_Font_Color(0) = Color.FromArgb(0, 120, 220, 255)
-        Fumen_Font_Color(1) = Color.FromArgb(0, 255, 170, 100)
-        Fumen_Font_Color(2) = Color.FromArgb(0, 255, 80, 80)
-        Fumen_Font_Color(3) = Color.FromArgb(0, 101, 255, 0)
-        Fumen_Font_Color(4) = Color.FromArgb(0, 220, 100, 255)
+        ' Only indices 0 to 4 are set, and index 5 keeps its default value. The colours are
+        ' opaque: Windows draws the grid's text without alpha, Mono with it.
+        Fumen_Font_Color(0) = Color.FromArgb(255, 120, 220, 255)
+        Fumen_Font_Color(1) = Color.FromArgb(255, 255, 170, 100)
+        Fumen_Font_Color(2) = Color.FromArgb(255, 255, 80, 80)
+        Fumen_Font_Color(3) = Color.FromArgb(255, 101, 255, 0)
+        Fumen_Font_Color(4) = Color.FromArgb(255, 220, 100, 255)
     End Sub
 
 End Module

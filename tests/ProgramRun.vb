@@ -42,10 +42,11 @@ Public Class ProgramRun
         Dim info As New ProcessStartInfo("mono", String.Join(" ", "DDR_Score_Manager_For_Windows.Tests.exe", testClass.FullName, steps, port)) With {
             .WorkingDirectory = Folder, .UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True}
         info.EnvironmentVariables("MONO_IOMAP") = "all"
+        info.EnvironmentVariables("FONTCONFIG_FILE") = File("fonts.conf")
         Using child As Process = Process.Start(info)
             Dim errors = child.StandardError.ReadToEndAsync()
             Dim output = child.StandardOutput.ReadToEndAsync()
-            If Not child.WaitForExit(120000) Then child.Kill()
+            If Not child.WaitForExit(60000) Then child.Kill()
             Assert.True(child.HasExited AndAlso child.ExitCode = 0, steps & " failed:" & vbLf & errors.Result & output.Result)
         End Using
     End Sub
@@ -124,6 +125,10 @@ Public Module ChildProcess
         form.Invoke(Sub() Application.DoEvents())
         Return form
     End Function
+
+    Sub CloseWindow(form As Form)
+        form.Invoke(New MethodInvoker(AddressOf form.Close))
+    End Sub
 
     ' Runs f on the window's thread.
     Function OnUi(Of T)(form As Form, f As Func(Of T)) As T

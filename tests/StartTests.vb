@@ -20,10 +20,6 @@ Public Class StartTests
         Return OnUi(form, Function() Field(Of DataGridView)(form, "DataGridView1").Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells("曲名").Value)).Distinct().ToList())
     End Function
 
-    Private Shared Sub Close(form As Form)
-        form.Invoke(New MethodInvoker(AddressOf form.Close))
-    End Sub
-
     <Fact>
     Public Sub FirstStartAsksTheCodeAgainAfterBadEntriesThenASecondStartAsksNothing()
         Using run As New ProgramRun()
@@ -55,7 +51,7 @@ Public Class StartTests
                 Dim form = MainWindow()
                 Assert.Equal("譜面リストバージョン：1　最新版です", Status(form))
                 Assert.Equal(8, ListedSongs(form).Count)
-                Close(form)
+                CloseWindow(form)
             End Sub)
     End Sub
 
@@ -65,7 +61,7 @@ Public Class StartTests
                 Answer("OK")
                 Dim form = MainWindow()
                 Assert.True(OnUi(form, Function() Field(Of RadioButton())(form, "RadioButton_Sort")(0).Checked))
-                Close(form)
+                CloseWindow(form)
             End Sub)
     End Sub
 
@@ -108,7 +104,7 @@ Public Class StartTests
                 Dim form = MainWindow()
                 Assert.Equal("譜面リストバージョン：2　最新版に更新しました", Status(form))
                 Assert.Contains("New Arrival", ListedSongs(form))
-                Close(form)
+                CloseWindow(form)
             End Sub)
     End Sub
 
@@ -136,7 +132,7 @@ Public Class StartTests
             Sub()
                 Answer("OK")
                 Assert.Contains("最新バージョン（2.0）", Answer("No"))
-                Close(MainWindow())
+                CloseWindow(MainWindow())
             End Sub)
     End Sub
 
@@ -152,7 +148,7 @@ Public Class StartTests
         RunProgram(
             Sub()
                 Answer("OK")
-                Close(MainWindow())
+                CloseWindow(MainWindow())
             End Sub)
     End Sub
 
