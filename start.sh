@@ -9,11 +9,11 @@ port=${SITES_PORT:-8931}
 data=$(realpath "${SITES_DATA:-stubs/sites/data}")
 out=src/bin/Debug/net48
 
-for project in src stubs/sites stubs/updater; do
+for project in src stubs/sites stubs/updater stubs/browser; do
   dotnet build -v q -nologo "$project" >/dev/null
 done
 [ -f $out/libkernel32.so ] || cc -shared -fPIC -o $out/libkernel32.so stubs/kernel32/profile.c
-cp stubs/updater/bin/Debug/net48/DDRSMFW_UPDATE.exe $out/
+cp stubs/updater/bin/Debug/net48/DDRSMFW_UPDATE.exe stubs/browser/bin/Debug/net48/{mono-webkit,HtmlAgilityPack}.dll $out/
 
 mono stubs/sites/bin/Debug/net48/Sites.exe "$port" "$data" &
 sites=$!
@@ -21,4 +21,5 @@ trap 'kill $sites' EXIT
 sed -i "s#<value>.*/updates/</value>#<value>http://127.0.0.1:$port/updates/</value>#" $out/DDR_Score_Manager_For_Windows.exe.config
 
 cd $out
+export MONO_BROWSER_ENGINE=webkit BROWSER_SITES_URL=http://127.0.0.1:$port
 FONTCONFIG_FILE=$(realpath ../../../../stubs/fonts/fonts.conf) MONO_IOMAP=all mono DDR_Score_Manager_For_Windows.exe

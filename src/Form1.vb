@@ -1868,7 +1868,7 @@ Public Class Form1
 
 
         Dim fumen_list() As String = {"bSP", "BSP", "DSP", "ESP", "CSP", "BDP", "DDP", "EDP", "CDP"}
-        System.IO.File.Copy("Score\" & Target & ".csv", "Score/backup/" & Target & "_" & Format(DateTime.Now, "yyyyMMddHHmmss") & ".csv")
+        System.IO.File.Copy("score\" & Target & ".csv", "score/backup/" & Target & "_" & Format(DateTime.Now, "yyyyMMddHHmmss") & ".csv")
         Dim encode As System.Text.Encoding = System.Text.Encoding.GetEncoding("UTF-8")
         Dim sw As New System.IO.StreamWriter("score\" & Target & ".csv", False, encode)
         For i As Integer = 0 To Source.Rows.Count - 1

@@ -43,6 +43,8 @@ Public Class ProgramRun
             .WorkingDirectory = Folder, .UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True}
         info.EnvironmentVariables("MONO_IOMAP") = "all"
         info.EnvironmentVariables("FONTCONFIG_FILE") = File("fonts.conf")
+        info.EnvironmentVariables("MONO_BROWSER_ENGINE") = "webkit"
+        info.EnvironmentVariables("BROWSER_SITES_URL") = "http://127.0.0.1:" & port
         Using child As Process = Process.Start(info)
             Dim errors = child.StandardError.ReadToEndAsync()
             Dim output = child.StandardOutput.ReadToEndAsync()

@@ -51,6 +51,8 @@ Public Class Server
         Dim path As String = context.Request.Url.AbsolutePath
         If path.StartsWith("/updates/") Then
             SendFile(context.Response, IO.Path.Combine(dataFolder, "updates", IO.Path.GetFileName(path)))
+        ElseIf path.StartsWith(PlayData.Root) Then
+            PlayData.Answer(context, IO.Path.Combine(dataFolder, "playdata"))
         Else
             context.Response.StatusCode = 404
         End If
@@ -62,6 +64,13 @@ Public Class Server
             Return
         End If
         Dim bytes As Byte() = IO.File.ReadAllBytes(file)
+        response.OutputStream.Write(bytes, 0, bytes.Length)
+    End Sub
+
+    ' A page with its title and body, in UTF-8.
+    Friend Shared Sub SendPage(response As HttpListenerResponse, title As String, body As String)
+        Dim bytes As Byte() = Text.Encoding.UTF8.GetBytes("<html><head><title>" & title & "</title></head><body>" & body & "</body></html>")
+        response.ContentType = "text/html; charset=utf-8"
         response.OutputStream.Write(bytes, 0, bytes.Length)
     End Sub
 
