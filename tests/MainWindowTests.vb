@@ -6,7 +6,7 @@ Imports DDR_Score_Manager_For_Windows.Image
 Public Class MainWindowTests
 
     ' Every chart of the shipped list played but every seventh; scores from 850,000 up.
-    Private Shared Function Start() As ProgramRun
+    Friend Shared Function Start() As ProgramRun
         Dim run As New ProgramRun()
         StartTests.Register(run)
         Dim lines As New List(Of String)

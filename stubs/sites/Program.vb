@@ -1,7 +1,9 @@
 ' Stand-in for the outside sites that the program names, which can't be had here: served on
 ' 127.0.0.1 from data of their own. Each site keeps its data in a folder named after it under
 ' the data folder:
-'   updates/  the update host (https://files.example/updates/): the files it offers.
+'   updates/      the update host (https://files.example/updates/): the files it offers;
+'   playdata/     the play-data site (https://p.eagate.573.jp/game/ddr/ddra20/p/, PlayData.vb);
+'   skillattack/  the skill-ranking site (http://skillattack.com/sa4/, SkillRanking.vb).
 ' Usage: Sites.exe <port> <data folder>
 Imports System.Net
 
@@ -53,6 +55,8 @@ Public Class Server
             SendFile(context.Response, IO.Path.Combine(dataFolder, "updates", IO.Path.GetFileName(path)))
         ElseIf path.StartsWith(PlayData.Root) Then
             PlayData.Answer(context, IO.Path.Combine(dataFolder, "playdata"))
+        ElseIf path.StartsWith(SkillRanking.Root) Then
+            SkillRanking.Answer(context, IO.Path.Combine(dataFolder, "skillattack"))
         Else
             context.Response.StatusCode = 404
         End If
