@@ -348,7 +348,7 @@ Public Class Element
     End Property
     Public Property Disabled As Boolean Implements IElement.Disabled
     Public ReadOnly Property ContentStream As System.IO.Stream Implements IElement.ContentStream
-    Public Function AppendChild(child As IElement) As IElement Implements IElement.AppendChild
+    Public Function IElement_AppendChild(child As IElement) As IElement Implements IElement.AppendChild
         Return Nothing
     End Function
     Public Sub Blur() Implements IElement.Blur
