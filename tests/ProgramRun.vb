@@ -128,7 +128,10 @@ Public Module ChildProcess
         Return form
     End Function
 
+    ' Closes the window a moment after the last step, as a user does: a window closed while the
+    ' handler that showed a dialog is still unwinding leaves Mono's message loop running.
     Sub CloseWindow(form As Form)
+        Thread.Sleep(1000)
         form.Invoke(New MethodInvoker(AddressOf form.Close))
     End Sub
 

@@ -10,7 +10,6 @@ Imports System.Net
 Imports System.Reflection
 Imports System.Reflection.Emit
 Imports System.Runtime.Remoting.Proxies
-Imports System.Threading
 Imports HtmlAgilityPack
 Imports Mono.WebBrowser
 Imports Mono.WebBrowser.DOM
@@ -32,6 +31,7 @@ Public Class Engine
     Private ReadOnly handlers As New Dictionary(Of String, [Delegate])
     Private page As Document
     Private browser As Object
+    Private control As Windows.Forms.WebBrowser
 
     <AttributeUsage(AttributeTargets.Class)>
     Public Class Host
@@ -80,10 +80,13 @@ Public Class Engine
         Dim handler As [Delegate] = Nothing
         handlers.TryGetValue(name.Substring(name.IndexOf("_"c) + 1), handler)
         If name.StartsWith("add_") Then handlers(name.Substring(4)) = [Delegate].Combine(handler, CType(args(0), [Delegate]))
-        ' Mono's WebBrowser gives its DocumentTitle only once its Document has been asked for; a
-        ' browser's document is there when the page is complete, so the engine asks first.
-        Dim control = TryCast(If(name = "add_LoadFinished", CType(args(0), [Delegate]).Target, Nothing), Windows.Forms.WebBrowser)
-        If control IsNot Nothing Then AddHandler control.DocumentCompleted, Sub() control.Document.ToString()
+        ' The control that uses the engine subscribes first. Mono's WebBrowser gives its
+        ' DocumentTitle only once its Document has been asked for; a browser's document is there
+        ' when the page is complete, so the engine asks first.
+        If name = "add_LoadFinished" AndAlso control Is Nothing Then
+            control = CType(CType(args(0), [Delegate]).Target, Windows.Forms.WebBrowser)
+            AddHandler control.DocumentCompleted, Sub() control.Document.ToString()
+        End If
         If name.StartsWith("remove_") Then handlers(name.Substring(7)) = [Delegate].Remove(handler, CType(args(0), [Delegate]))
         Select Case name
             Case "get_Initialized", "Load"
@@ -103,10 +106,10 @@ Public Class Engine
         If handlers.TryGetValue(name, handler) AndAlso handler IsNot Nothing Then handler.DynamicInvoke(browser, e)
     End Sub
 
-    ' Loads the page once the caller has returned, on the caller's thread, as a browser does: a
+    ' Loads the page once the caller has returned, on the control's thread, as a browser does: a
     ' body, if given, is posted as a form's fields.
     Friend Sub Navigate(url As String, body As String)
-        SynchronizationContext.Current.Post(Sub(state) LoadPage(url, body), Nothing)
+        control.BeginInvoke(New Windows.Forms.MethodInvoker(Sub() LoadPage(url, body)))
     End Sub
 
     Private Sub LoadPage(url As String, body As String)
