@@ -11,8 +11,7 @@ Public Class MainWindowTests
         StartTests.Register(run)
         Dim lines As New List(Of String)
         Dim n As Integer = 0
-        For Each song As String In IO.File.ReadAllLines(run.File("fumen_list/Fumen_List.csv"))
-            Dim fields = song.Split({", "}, StringSplitOptions.None)
+        For Each fields In Records(run.File("fumen_list/Fumen_List.csv"))
             Dim line As String = fields(0) & ", " & fields(1)
             For i As Integer = 0 To 8
                 n += 1
@@ -58,8 +57,8 @@ Public Class MainWindowTests
                 Answer("OK")
                 Dim form = MainWindow()
                 Dim rows = Shown(form)
-                Dim sheet = IO.File.ReadAllLines("score/12345678.csv").ToDictionary(Function(l) l.Substring(0, 32), Function(l) l.Split({", "}, StringSplitOptions.None))
-                Dim charts = IO.File.ReadAllLines("fumen_list/Fumen_List.csv").Select(Function(l) l.Split({", "}, StringSplitOptions.None))
+                Dim sheet = Records("score/12345678.csv").ToDictionary(Function(l) l(0))
+                Dim charts = Records("fumen_list/Fumen_List.csv")
                 Assert.Equal(charts.Sum(Function(c) c.Skip(2).Take(9).Count(Function(level) level <> "0")), rows.Count)
                 For Each row In rows
                     Dim chart As Integer = CInt(row("譜面（データ用）"))
@@ -103,7 +102,6 @@ Public Class MainWindowTests
             Sub()
                 Answer("OK")
                 Dim form = MainWindow()
-                Dim all = Shown(form)
                 ' One box of each group off: its charts leave the list and the count.
                 For Each off In {("CheckBox_SPDP", 0, "SPDP", 0), ("CheckBox_Level", 0, "足（データ用）", 1), ("CheckBox_Fumen", 4, "譜面", 4),
                                  ("CheckBox_Version", 17, "バージョン", 18), ("CheckBox_ClearLank", 16, "ランク（データ用）", 16), ("CheckBox_FullCombo", 4, "フルコン（データ用）", 6)}

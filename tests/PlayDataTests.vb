@@ -10,7 +10,7 @@ Public Class PlayDataTests
         Dim run As New ProgramRun()
         StartTests.Register(run)
         Dim sheet As New List(Of String), site As New List(Of String)
-        For Each song In IO.File.ReadAllLines(run.File("fumen_list/Fumen_List.csv")).Select(Function(l) l.Split({", "}, StringSplitOptions.None))
+        For Each song In Records(run.File("fumen_list/Fumen_List.csv"))
             Dim played = song.Skip(2).Take(9).Select(Function(level) If(level = "0", "-", "950000/aa_p/great")).ToArray()
             Dim scores As String = String.Join(", ", Enumerable.Repeat("0", 27))
             If sheet.Count = 0 Then
@@ -36,7 +36,7 @@ Public Class PlayDataTests
             run.Run(GetType(PlayDataTests), NameOf(Update))
 
             Assert.Equal(before, IO.File.ReadAllText(IO.Directory.GetFiles(run.File("score/backup")).Single()))
-            Dim after = IO.File.ReadAllLines(run.File("score/12345678.csv")).Select(Function(l) l.TrimStart(ChrW(&HFEFF)).Split({", "}, StringSplitOptions.None)).ToList()
+            Dim after = Records(run.File("score/12345678.csv"))
             Assert.Equal({"900000", "14", "0", "800000", "11", "4", "950000", "15", "4"}, after(0).Skip(2).Take(9))
             Assert.Equal({"950000", "15", "4"}, after(7).Skip(2 + 3 * 8).Take(3))
         End Using
@@ -50,7 +50,7 @@ Public Class PlayDataTests
                 form.Invoke(Sub() Field(Of ToolStripMenuItem)(form, "Menu_Data_Renew").PerformClick())
                 Assert.Contains("処理が完了しました", Answer("OK"))
 
-                Dim charts = IO.File.ReadAllLines("fumen_list/Fumen_List.csv").Sum(Function(l) l.Split({", "}, StringSplitOptions.None).Skip(2).Take(9).Count(Function(level) level <> "0"))
+                Dim charts = Records("fumen_list/Fumen_List.csv").Sum(Function(l) l.Skip(2).Take(9).Count(Function(level) level <> "0"))
                 Dim results = OnUi(form, Function() Field(Of DataTable)(form, "fm2_datatable").Rows.Cast(Of DataRow).ToList())
                 ' Every chart with a level but the one not shown; Morning Step's BSP for its full combo.
                 Assert.Equal(charts - 1, results.Count)

@@ -112,6 +112,11 @@ Public Module ChildProcess
         Return message
     End Function
 
+    ' The fields of each line of a chart list or score sheet, as the program reads them.
+    Function Records(path As String) As List(Of String())
+        Return IO.File.ReadAllLines(path).Select(Function(l) l.Split({", "}, StringSplitOptions.None)).ToList()
+    End Function
+
     Function All(parent As Control) As List(Of Control)
         Dim found As New List(Of Control)
         For Each child As Control In parent.Controls

@@ -9,9 +9,9 @@ Public Class SkillAttackTests
             run.Run(GetType(SkillAttackTests), NameOf(Post))
 
             Dim kinds = {"none", "none", "none", "good", "great", "perfect", "mar"}
-            Dim sheet = IO.File.ReadAllLines(run.File("score/12345678.csv")).ToDictionary(Function(l) l.Substring(0, 32), Function(l) l.Split({", "}, StringSplitOptions.None))
+            Dim sheet = Records(run.File("score/12345678.csv")).ToDictionary(Function(l) l(0))
             Dim expected As New List(Of String)
-            For Each song In IO.File.ReadAllLines(run.File("fumen_list/Fumen_List.csv")).Select(Function(l) l.Split({", "}, StringSplitOptions.None))
+            For Each song In Records(run.File("fumen_list/Fumen_List.csv"))
                 For chart As Integer = 0 To 8
                     Dim played = sheet(song(0)).Skip(2 + chart * 3).ToArray()
                     If song(2 + chart) <> "0" AndAlso played(0) <> "0" Then expected.Add(String.Join(vbTab, song(1), chart, kinds(CInt(played(2))), played(0)))
