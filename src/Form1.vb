@@ -401,7 +401,8 @@ Public Class Form1
             .HeaderCell.Style.Alignment = DataGridViewContentAlignment.MiddleCenter
             .HeaderCell.Style.WrapMode = DataGridViewTriState.False
             .DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
-            .DefaultCellStyle.Font = New Font("メイリオ", 13)
+            ' 12, not 13: Mono draws no cell text taller than its 22-px row.
+            .DefaultCellStyle.Font = New Font("メイリオ", 12)
 
         End With
 

@@ -70,6 +70,16 @@ Public Class MainWindowTests
                     Assert.Same(img_full(played(2)), row("フルコン"))
                     Assert.Equal(If(played(0) < 900000, 0, Int(((played(0) - 900000) / 50000 + 1) * 100 * level) / 100), row("Skill"))
                 Next
+                ' The first row's level is drawn in its chart's colour.
+                Assert.True(OnUi(form, Function()
+                                           Dim grid = Field(Of DataGridView)(form, "DataGridView1")
+                                           Dim cell = grid.GetCellDisplayRectangle(grid.Columns("足").Index, 0, False)
+                                           Dim colour = Fumen_Font_Color(CInt(grid.Rows(0).Cells("譜面").Value)).ToArgb()
+                                           Using drawn As New Bitmap(grid.Width, grid.Height)
+                                               grid.DrawToBitmap(drawn, New Rectangle(Point.Empty, grid.Size))
+                                               Return Enumerable.Range(cell.Left, cell.Width).Any(Function(x) Enumerable.Range(cell.Top, cell.Height).Any(Function(y) drawn.GetPixel(x, y).ToArgb() = colour))
+                                           End Using
+                                       End Function))
                 Dim best = rows.OrderByDescending(Function(r) CDbl(r("Skill"))).Take(30).ToList()
                 Assert.Equal(30, Enumerable.Count(rows, Function(r) CBool(r("スキル対象"))))
                 Assert.True(rows.Where(Function(r) CBool(r("スキル対象"))).All(Function(r) CDbl(r("Skill")) >= CDbl(best.Last()("Skill"))))
