@@ -35,7 +35,7 @@ Module Data_IO
 
         ' Defaults are written only when the file is absent, so values already saved are never
         ' overwritten here.
-        If System.IO.File.Exists(System.IO.Path.Combine("filter_setting", "デフォルト.ini")) = False Then
+        If System.IO.File.Exists(System.IO.Path.Combine(ExePath, "filter_setting", "デフォルト.ini")) = False Then
             For I = 0 To 1
                 ini.WriteProfileString("SPDP", I, "1")
             Next
@@ -88,7 +88,7 @@ Module Data_IO
 
         ' Same rule as the filter file: the template entries are written only when settei.ini is
         ' missing.
-        If System.IO.File.Exists("settei.ini") = False Then
+        If System.IO.File.Exists(System.IO.Path.Combine(ExePath, "settei.ini")) = False Then
 
             ini.WriteProfileString("DDR-CODE", "MyCode", "")
             ini.WriteProfileString("DancerName", "MyName", "")
@@ -128,7 +128,7 @@ Module Data_IO
                 If System.IO.File.Exists(System.IO.Path.Combine(ExePath, "score", DDR_CODE(I) & ".csv")) Then
                 Else
                     MsgBox("該当IDのスコアリストが見つかりません。" & vbNewLine & "デフォルトcsvファイルからのコピーを試みます。")
-                    System.IO.File.Copy("score\_default.csv", "score\" & DDR_CODE(I) & ".csv")
+                    System.IO.File.Copy(System.IO.Path.Combine(ExePath, "score", "_default.csv"), System.IO.Path.Combine(ExePath, "score", DDR_CODE(I) & ".csv"))
                 End If
             End If
         Next

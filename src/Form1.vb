@@ -930,7 +930,7 @@ Public Class Form1
 
     Private Sub Form1_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
         If flg_update Then
-            INI_DATA_SAVE(DT_Filter, "filter_setting\Last.ini")
+            INI_DATA_SAVE(DT_Filter, System.IO.Path.Combine(Application.StartupPath, "filter_setting", "Last.ini"))
         End If
     End Sub
 
@@ -940,7 +940,7 @@ Public Class Form1
 
 
         If App_Update() Then
-            Dim myProcess As Process = System.Diagnostics.Process.Start("DDRSMFW_UPDATE.exe")
+            Dim myProcess As Process = System.Diagnostics.Process.Start(System.IO.Path.Combine(Application.StartupPath, "DDRSMFW_UPDATE.exe"))
             flg_update = False
             Me.Close()
             Application.ExitThread()
@@ -969,9 +969,9 @@ Public Class Form1
             INI_Road_USER_INFO()
             INI_Road_FILTER_SETTING()
             DT_Setting = New DataTable
-            DT_Setting = INI_READ2("settei.ini", DT_Setting)
+            DT_Setting = INI_READ2(System.IO.Path.Combine(Application.StartupPath, "settei.ini"), DT_Setting)
             DT_Filter = New DataTable
-            DT_Filter = INI_READ2(System.IO.Path.Combine("filter_setting", INI_DATA_READ(DT_Setting, "FILTER", "filename", "デフォルト.ini")), DT_Filter)
+            DT_Filter = INI_READ2(System.IO.Path.Combine(Application.StartupPath, "filter_setting", INI_DATA_READ(DT_Setting, "FILTER", "filename", "デフォルト.ini")), DT_Filter)
 
             If DDR_CODE(0) = "" Then
                 MsgBox("DDRコードが登録されていないため、アプリケーションを起動できません。")
@@ -1039,7 +1039,7 @@ Public Class Form1
 
             flg_isLoading = False
 
-            Dim file_name_list() As String = Get_File_Names("filter_setting")
+            Dim file_name_list() As String = Get_File_Names(System.IO.Path.Combine(Application.StartupPath, "filter_setting"))
 
             For Each Item As String In file_name_list
 
@@ -1136,12 +1136,12 @@ Public Class Form1
         Dim wc4 As New System.Net.WebClient()
         wc4.DownloadFile(
             rawsight & "app_ver_new.txt",
-            "update\app_ver_new.txt")
-        Dim sr_remote As New System.IO.StreamReader("update\app_ver_new.txt", System.Text.Encoding.Default)
+            System.IO.Path.Combine(Application.StartupPath, "update", "app_ver_new.txt"))
+        Dim sr_remote As New System.IO.StreamReader(System.IO.Path.Combine(Application.StartupPath, "update", "app_ver_new.txt"), System.Text.Encoding.Default)
         Dim Remote_Ver As String = sr_remote.ReadLine
         sr_remote.Close()
 
-        Dim sr_local As New System.IO.StreamReader("update\app_ver_now.txt", System.Text.Encoding.Default)
+        Dim sr_local As New System.IO.StreamReader(System.IO.Path.Combine(Application.StartupPath, "update", "app_ver_now.txt"), System.Text.Encoding.Default)
         Dim Local_Ver As String = sr_local.ReadLine
         sr_local.Close()
 
@@ -1169,12 +1169,12 @@ Public Class Form1
         Dim wc4 As New System.Net.WebClient()
         wc4.DownloadFile(
             rawsight & "list_ver_check.txt",
-            "fumen_list\list_ver_check.txt")
-        Dim sr_remote As New System.IO.StreamReader("fumen_list\list_ver_check.txt", System.Text.Encoding.Default)
+            System.IO.Path.Combine(Application.StartupPath, "fumen_list", "list_ver_check.txt"))
+        Dim sr_remote As New System.IO.StreamReader(System.IO.Path.Combine(Application.StartupPath, "fumen_list", "list_ver_check.txt"), System.Text.Encoding.Default)
         Dim Remote_Ver As String = sr_remote.ReadLine
         sr_remote.Close()
 
-        Dim sr_local As New System.IO.StreamReader("fumen_list\list_ver_now.txt", System.Text.Encoding.Default)
+        Dim sr_local As New System.IO.StreamReader(System.IO.Path.Combine(Application.StartupPath, "fumen_list", "list_ver_now.txt"), System.Text.Encoding.Default)
         Dim Local_Ver As String = sr_local.ReadLine
         sr_local.Close()
 
@@ -1183,8 +1183,8 @@ Public Class Form1
 
         Else
             ToolStripStatusLabel1.Text = "譜面リストバージョン：" & Remote_Ver & "　最新版に更新しました"
-            wc4.DownloadFile(rawsight & "Fumen_List.csv", "fumen_list\Fumen_List.csv")
-            Dim sw As New System.IO.StreamWriter("fumen_list\list_ver_now.txt", False, System.Text.Encoding.Default)
+            wc4.DownloadFile(rawsight & "Fumen_List.csv", System.IO.Path.Combine(Application.StartupPath, "fumen_list", "Fumen_List.csv"))
+            Dim sw As New System.IO.StreamWriter(System.IO.Path.Combine(Application.StartupPath, "fumen_list", "list_ver_now.txt"), False, System.Text.Encoding.Default)
             sw.Write(Remote_Ver)
             sw.Close()
         End If
@@ -1610,12 +1610,12 @@ Public Class Form1
             ComboBox_Preset.Items.Add(ComboBox_Preset.Text)
         End If
 
-        Dim file_pass As String = "filter_setting\" & ComboBox_Preset.Text & ".ini"
+        Dim file_pass As String = System.IO.Path.Combine(Application.StartupPath, "filter_setting", ComboBox_Preset.Text & ".ini")
         INI_DATA_SAVE(DT_Filter, file_pass)
     End Sub
 
     Public Sub Load_Preset(sender As Object, e As EventArgs)
-        Dim file_pass As String = System.IO.Path.Combine("filter_setting", ComboBox_Preset.Text & ".ini")
+        Dim file_pass As String = System.IO.Path.Combine(Application.StartupPath, "filter_setting", ComboBox_Preset.Text & ".ini")
         DT_Filter = Nothing
         DT_Filter = New DataTable
         DT_Filter = INI_READ2(file_pass, DT_Filter)
@@ -1869,9 +1869,9 @@ Public Class Form1
 
 
         Dim fumen_list() As String = {"bSP", "BSP", "DSP", "ESP", "CSP", "BDP", "DDP", "EDP", "CDP"}
-        System.IO.File.Copy("score\" & Target & ".csv", "score/backup/" & Target & "_" & Format(DateTime.Now, "yyyyMMddHHmmss") & ".csv")
+        System.IO.File.Copy(System.IO.Path.Combine(Application.StartupPath, "score", Target & ".csv"), System.IO.Path.Combine(Application.StartupPath, "score", "backup", Target & "_" & Format(DateTime.Now, "yyyyMMddHHmmss") & ".csv"))
         Dim encode As System.Text.Encoding = System.Text.Encoding.GetEncoding("UTF-8")
-        Dim sw As New System.IO.StreamWriter("score\" & Target & ".csv", False, encode)
+        Dim sw As New System.IO.StreamWriter(System.IO.Path.Combine(Application.StartupPath, "score", Target & ".csv"), False, encode)
         For i As Integer = 0 To Source.Rows.Count - 1
             Dim rw As DataRow = Source.Rows(i)
             Dim new_line As String = rw("ID")

@@ -19,10 +19,10 @@ Module Fumen
             .Columns.Add("Ver", GetType(Integer))
         End With
 
-        ' The path is relative, so it resolves against the current working directory.
+        ' The path is in the program's folder, whatever the working directory.
         ' Encoding.Default is the system ANSI code page, so the file must be saved in that
         ' encoding.
-        Using fios As FileIO.TextFieldParser = New FileIO.TextFieldParser("fumen_list\Fumen_List.csv", System.Text.Encoding.Default)
+        Using fios As FileIO.TextFieldParser = New FileIO.TextFieldParser(System.IO.Path.Combine(Application.StartupPath, "fumen_list", "Fumen_List.csv"), System.Text.Encoding.Default)
             With fios
                 .TextFieldType = FieldType.Delimited
                 ' The delimiter is the two-character string comma plus space, so "1,2" stays one
@@ -85,8 +85,8 @@ Module Fumen
             .Columns.Add("CDP_Full", GetType(Integer))
         End With
 
-        ' The file name is Target_ID as given, under score relative to the working directory.
-        Using fios As FileIO.TextFieldParser = New FileIO.TextFieldParser("score/" + Target_ID + ".csv", System.Text.Encoding.Default)
+        ' The file name is Target_ID as given, under score in the program's folder.
+        Using fios As FileIO.TextFieldParser = New FileIO.TextFieldParser(System.IO.Path.Combine(Application.StartupPath, "score", Target_ID + ".csv"), System.Text.Encoding.Default)
             With fios
                 .TextFieldType = FieldType.Delimited
                 .SetDelimiters(", ")

@@ -1,15 +1,18 @@
 Imports DDR_Score_Manager_For_Windows
 
 ' The shipped chart list and score sheet, and the settings-file helpers of Data_IO, as the
-' program's start uses them. The shipped data is copied beside the test assembly.
+' program's start uses them. The shipped data is copied beside the test assembly, and the program
+' reads it from its own folder.
 Public Class DataFileTests
-
-    Public Sub New()
-        Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
-    End Sub
 
     <Fact>
     Public Sub ChartListAndDefaultSheetLoadFromTheShippedFiles()
+        Using run As New ProgramRun()
+            run.Run(GetType(DataFileTests), NameOf(LoadShippedFiles))
+        End Using
+    End Sub
+
+    Public Shared Sub LoadShippedFiles()
         Dim charts As DataTable = Load_Fumen_List()
         Dim sheet As DataTable = Load_Score_Base_List(0, "_default")
 

@@ -33,10 +33,14 @@ Public Class StartTests
             Assert.Contains("[VER]" & vbCrLf & "0=1", defaults)
             Assert.Contains("17=1" & vbCrLf & "ALL=1", defaults)
 
-            ' A saved filter is read at the next start, not overwritten.
+            ' A saved filter is read at the next start, not overwritten, and a missing sheet is
+            ' copied again, also when the start is from another working directory.
             IO.File.WriteAllText(run.File("filter_setting/デフォルト.ini"), defaults.Replace("SORT=2", "SORT=0"))
-            run.Run(GetType(StartTests), NameOf(StartWithSortByScore))
+            IO.File.Delete(run.File("score/" & Code & ".csv"))
+            run.Run(GetType(StartTests), NameOf(StartElsewhereWithSortByScore))
             Assert.Contains("SORT=0", IO.File.ReadAllText(run.File("filter_setting/デフォルト.ini")))
+            Assert.Contains("MyCode=" & Code, IO.File.ReadAllText(run.File("settei.ini")))
+            Assert.True(IO.File.Exists(run.File("score/" & Code & ".csv")))
         End Using
     End Sub
 
@@ -55,10 +59,12 @@ Public Class StartTests
             End Sub)
     End Sub
 
-    Public Shared Sub StartWithSortByScore()
+    Public Shared Sub StartElsewhereWithSortByScore()
+        Environment.CurrentDirectory = IO.Path.GetTempPath()
         RunProgram(
             Sub()
                 Answer("OK")
+                Assert.Contains("スコアリストが見つかりません", Answer("OK"))
                 Dim form = MainWindow()
                 Assert.True(OnUi(form, Function() Field(Of RadioButton())(form, "RadioButton_Sort")(0).Checked))
                 CloseWindow(form)

@@ -6,7 +6,8 @@ Module Program
 
     Sub Main()
         Console.WriteLine("DDRSMFW_UPDATE stand-in: the new version is recorded as installed.")
-        IO.File.Copy(IO.Path.Combine("update", "app_ver_new.txt"), IO.Path.Combine("update", "app_ver_now.txt"), True)
+        Dim folder As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "update")
+        IO.File.Copy(IO.Path.Combine(folder, "app_ver_new.txt"), IO.Path.Combine(folder, "app_ver_now.txt"), True)
     End Sub
 
 End Module
