@@ -271,28 +271,28 @@ Module Data_IO
 
     Public Function INI_DATA_SAVE(DT As DataTable, FilePath As String)
         Dim enc As System.Text.Encoding = System.Text.Encoding.GetEncoding("UTF-8")
-        Dim sw As New System.IO.StreamWriter(FilePath, False, enc)
-        Dim temp_section As String = ""
+        Using sw As New System.IO.StreamWriter(FilePath, False, enc)
+            Dim temp_section As String = ""
 
-        For I As Integer = 0 To DT.Rows.Count - 1
-            ' A header is written only when the section differs from the previous row's. Rows of
-            ' one section must therefore be next to each other, or that header appears again. Rows
-            ' with an empty section at the start get no header.
-            If Not DT.Rows(I).Item("Section") = temp_section Then
-                temp_section = DT.Rows(I).Item("Section")
-                sw.Write("[" & temp_section & "]" & vbCrLf)
-            End If
+            For I As Integer = 0 To DT.Rows.Count - 1
+                ' A header is written only when the section differs from the previous row's. Rows of
+                ' one section must therefore be next to each other, or that header appears again. Rows
+                ' with an empty section at the start get no header.
+                If Not DT.Rows(I).Item("Section") = temp_section Then
+                    temp_section = DT.Rows(I).Item("Section")
+                    sw.Write("[" & temp_section & "]" & vbCrLf)
+                End If
 
-            sw.Write(DT.Rows(I).Item("Name") & "=" & DT.Rows(I).Item("Value"))
+                sw.Write(DT.Rows(I).Item("Name") & "=" & DT.Rows(I).Item("Value"))
 
-            ' No line break follows the last entry.
-            If I < DT.Rows.Count - 1 Then
-                sw.Write(vbCrLf)
-            End If
-        Next
+                ' No line break follows the last entry.
+                If I < DT.Rows.Count - 1 Then
+                    sw.Write(vbCrLf)
+                End If
+            Next
 
 
-        sw.Close()
+        End Using
     End Function
 #End Region
 

@@ -239,7 +239,7 @@ Public Class Form1
                     Timer1.Stop()
                     Skill_Attack_Renew2()
                 Catch ex As Exception
-
+                    If Not Timer1.Enabled Then MsgBox(ex.Message)
                 End Try
             End If
         Catch ex As Exception
@@ -1538,7 +1538,7 @@ Public Class Form1
                 RemoveHandler CheckBox_Fumen(i).CheckedChanged, AddressOf Set_Filter_Sub
             End If
 
-            If i < 17 Then
+            If i < 18 Then
                 RemoveHandler CheckBox_Version(i).CheckedChanged, AddressOf Set_Filter_Sub
             End If
             If i < 17 Then
