@@ -255,10 +255,10 @@ Module Data_IO
         ' A row must already exist for this Section and Name. With no match, indexing the empty
         ' Select result throws. Single quotes are doubled so that names containing them stay valid
         ' inside the filter string.
-        Dim err_str As String = DT.Select("(Section = '" & Replace(Section, "'", "''") & "')AND(Name = '" & Replace(Name, "'", "''") & "')")(0)("Value")
+        Dim Value As String = DT.Select("(Section = '" & Replace(Section, "'", "''") & "')AND(Name = '" & Replace(Name, "'", "''") & "')")(0)("Value")
 
-        If Not err_str = "" Then
-            Return err_str
+        If Not Value = "" Then
+            Return Value
         End If
         Return Default_Value
 
@@ -423,10 +423,10 @@ Module Data_IO
             Try
                 For ii As Integer = 0 To strTarget.Length - 1
                     ' 「移動元」を「\移動元」に置換する。
-                    Dim strAll As String = strTarget.Substring(ii, 1)
+                    Dim strChar As String = strTarget.Substring(ii, 1)
 
                     ' 置き換え元/先の設定
-                    strData = strData.Replace(strAll, "\" & strAll)
+                    strData = strData.Replace(strChar, "\" & strChar)
                 Next
                 Return strData
             Catch ex As Exception
@@ -449,10 +449,10 @@ Module Data_IO
             Try
                 For ii As Integer = 0 To strTarget.Length - 1
                     ' 「\移動元」を「移動元」に置換する。
-                    Dim strAll As String = strTarget.Substring(ii, 1)
+                    Dim strChar As String = strTarget.Substring(ii, 1)
 
                     '置き換え元/先の設定
-                    strData = strData.Replace("\" & strAll, strAll)
+                    strData = strData.Replace("\" & strChar, strChar)
                 Next
                 Return strData
             Catch ex As Exception

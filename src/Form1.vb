@@ -250,7 +250,7 @@ Public Class Form1
 
     Private Sub Skill_Attack_Renew2()
 
-        Dim rank_list() As String = {"none",
+        Dim full_list() As String = {"none",
                                      "none",
                                      "none",
                                      "good",
@@ -273,7 +273,7 @@ Public Class Form1
             If Row("スコア") > 0 Then
                 Dim str As String = ""
                 str = pre &
-                    Row("曲名").ToString.Replace("&", "&amp;").Replace("×", "&times;").Replace("♪", "&#9834;").Replace("†", "&dagger;").Replace("∴", "&there4;").Replace("→", "&rarr;").Replace("←", "&larr;").Replace("↓", "&darr;").Replace("↑", "&uarr;").Replace("∀", "&forall;").Replace("Δ", "&Delta;").Replace("Λ", "&Lambda;").Replace("…", "&hellip;").Replace("Ω", "&Omega;").Replace(ChrW(&H201C), "&ldquo;").Replace(ChrW(&H201D), "&rdquo;").Replace("''", "&rsquo;").Replace("""", "&quot;").Replace("²", "&sup2;").Replace("ā", "&#x101;").Replace("Æ", "&AElig;").Replace("é", "&eacute;").Replace("ñ", "&ntilde;").Replace("Ü", "&Uuml;").Replace("♥", "&HEArts;").Replace("♡", "&#9825;") & re & Row("譜面（データ用）") & conj1 & rank_list(Row("フルコン（データ用）")) & conj2 & Row("スコア") & suf
+                    Row("曲名").ToString.Replace("&", "&amp;").Replace("×", "&times;").Replace("♪", "&#9834;").Replace("†", "&dagger;").Replace("∴", "&there4;").Replace("→", "&rarr;").Replace("←", "&larr;").Replace("↓", "&darr;").Replace("↑", "&uarr;").Replace("∀", "&forall;").Replace("Δ", "&Delta;").Replace("Λ", "&Lambda;").Replace("…", "&hellip;").Replace("Ω", "&Omega;").Replace(ChrW(&H201C), "&ldquo;").Replace(ChrW(&H201D), "&rdquo;").Replace("''", "&rsquo;").Replace("""", "&quot;").Replace("²", "&sup2;").Replace("ā", "&#x101;").Replace("Æ", "&AElig;").Replace("é", "&eacute;").Replace("ñ", "&ntilde;").Replace("Ü", "&Uuml;").Replace("♥", "&HEArts;").Replace("♡", "&#9825;") & re & Row("譜面（データ用）") & conj1 & full_list(Row("フルコン（データ用）")) & conj2 & Row("スコア") & suf
                 strb.Append(str)
 
             End If
@@ -1097,7 +1097,7 @@ Public Class Form1
         Dim Fumen_arr() As String = {"bSP", "BSP", "DSP", "ESP", "CSP", "BDP", "DDP", "EDP", "CDP"}
 
         For Each simple_Row As DataRow In DataTable_Fumen_List.Rows
-            Dim ChildRows As DataRow = simple_Row.GetParentRow("TEST")
+            Dim score_row As DataRow = simple_Row.GetParentRow("TEST")
 
             For i As Integer = 0 To 8
                 If simple_Row("Level_" & Fumen_arr(i)) > 0 Then
@@ -1108,11 +1108,11 @@ Public Class Form1
                     simple_Row("Name"),
                     If(i < 5, i, i - 4),
                     i,
-                    ChildRows(Fumen_arr(i) & "_Score"),
-                    img_rank(ChildRows(Fumen_arr(i) & "_Rank")),
-                    ChildRows(Fumen_arr(i) & "_Rank"),
-                    img_full(ChildRows(Fumen_arr(i) & "_Full")),
-                    ChildRows(Fumen_arr(i) & "_Full"),
+                    score_row(Fumen_arr(i) & "_Score"),
+                    img_rank(score_row(Fumen_arr(i) & "_Rank")),
+                    score_row(Fumen_arr(i) & "_Rank"),
+                    img_full(score_row(Fumen_arr(i) & "_Full")),
+                    score_row(Fumen_arr(i) & "_Full"),
                     simple_Row("Ver"),
                     If(i < 5, 0, 1),
                     0,
@@ -1130,12 +1130,12 @@ Public Class Form1
     '最新のアプリバージョンを調べ、更新されていればTrueを返す。
     Private Function App_Update() As Boolean
 
-        Dim rawsight As String = My.Settings.UpdateHost
+        Dim update_host As String = My.Settings.UpdateHost
 
         'リモートファイルをダウンロード
-        Dim wc4 As New System.Net.WebClient()
-        wc4.DownloadFile(
-            rawsight & "app_ver_new.txt",
+        Dim wc As New System.Net.WebClient()
+        wc.DownloadFile(
+            update_host & "app_ver_new.txt",
             System.IO.Path.Combine(Application.StartupPath, "update", "app_ver_new.txt"))
         Dim sr_remote As New System.IO.StreamReader(System.IO.Path.Combine(Application.StartupPath, "update", "app_ver_new.txt"), System.Text.Encoding.Default)
         Dim Remote_Ver As String = sr_remote.ReadLine
@@ -1147,13 +1147,13 @@ Public Class Form1
 
 
         If Local_Ver = Remote_Ver Then
-            wc4.Dispose()
+            wc.Dispose()
         Else
             If MsgBox("最新バージョン（" & Remote_Ver & "）が見つかりました。更新しますか？", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
 
                 Return True
             Else
-                wc4.Dispose()
+                wc.Dispose()
             End If
         End If
     End Function
@@ -1163,12 +1163,12 @@ Public Class Form1
 
     Private Sub Update_Fumen_List()
 
-        Dim rawsight As String = My.Settings.UpdateHost
+        Dim update_host As String = My.Settings.UpdateHost
 
         'リモートファイルをダウンロード
-        Dim wc4 As New System.Net.WebClient()
-        wc4.DownloadFile(
-            rawsight & "list_ver_check.txt",
+        Dim wc As New System.Net.WebClient()
+        wc.DownloadFile(
+            update_host & "list_ver_check.txt",
             System.IO.Path.Combine(Application.StartupPath, "fumen_list", "list_ver_check.txt"))
         Dim sr_remote As New System.IO.StreamReader(System.IO.Path.Combine(Application.StartupPath, "fumen_list", "list_ver_check.txt"), System.Text.Encoding.Default)
         Dim Remote_Ver As String = sr_remote.ReadLine
@@ -1183,12 +1183,12 @@ Public Class Form1
 
         Else
             ToolStripStatusLabel1.Text = "譜面リストバージョン：" & Remote_Ver & "　最新版に更新しました"
-            wc4.DownloadFile(rawsight & "Fumen_List.csv", System.IO.Path.Combine(Application.StartupPath, "fumen_list", "Fumen_List.csv"))
+            wc.DownloadFile(update_host & "Fumen_List.csv", System.IO.Path.Combine(Application.StartupPath, "fumen_list", "Fumen_List.csv"))
             Dim sw As New System.IO.StreamWriter(System.IO.Path.Combine(Application.StartupPath, "fumen_list", "list_ver_now.txt"), False, System.Text.Encoding.Default)
             sw.Write(Remote_Ver)
             sw.Close()
         End If
-        wc4.Dispose()
+        wc.Dispose()
 
     End Sub
 
@@ -1375,16 +1375,16 @@ Public Class Form1
 
 
         Dim rank_count(17) As Integer
-        Dim Fumen_count(7) As Integer
+        Dim full_count(7) As Integer
         For i As Integer = 0 To 16
             rank_count(i) = DataTable_Score_List.Select(Str_Filter & If(Str_Filter = "", "", " AND ") & "ランク（データ用）= " & i).Count
 
         Next
         For i As Integer = 0 To 6
-            Fumen_count(i) = DataTable_Score_List.Select(Str_Filter & If(Str_Filter = "", "", " AND ") & "フルコン（データ用）= " & i).Count
+            full_count(i) = DataTable_Score_List.Select(Str_Filter & If(Str_Filter = "", "", " AND ") & "フルコン（データ用）= " & i).Count
         Next
         Dim ALL_count As Integer = DataTable_Score_List.Select(Str_Filter).Count
-        Dim NO_fumen As Integer = Fumen_count(0) - rank_count(0)
+        Dim NO_full As Integer = full_count(0) - rank_count(0)
 
         dt_view.Rows.Clear()
 
@@ -1392,12 +1392,12 @@ Public Class Form1
             dt_view.Rows.Add(img_rank(i), rank_count(i))
         Next
 
-        dt_view.Rows.Add(img_full(6), Fumen_count(6))
-        dt_view.Rows.Add(img_full(5), Fumen_count(5))
-        dt_view.Rows.Add(img_full(4), Fumen_count(4))
-        dt_view.Rows.Add(img_full(3), Fumen_count(3))
+        dt_view.Rows.Add(img_full(6), full_count(6))
+        dt_view.Rows.Add(img_full(5), full_count(5))
+        dt_view.Rows.Add(img_full(4), full_count(4))
+        dt_view.Rows.Add(img_full(3), full_count(3))
 
-        dt_view.Rows.Add(imgstr_no_full, NO_fumen)
+        dt_view.Rows.Add(imgstr_no_full, NO_full)
 
         dt_view.Rows.Add(img_rank(0), rank_count(0))
 
@@ -1961,7 +1961,7 @@ Public Class Form1
             el(i).GetElementsByTagName("td")(0).GetElementsByTagName("img")(0).GetAttribute("src"), 32)
 
             If target.Select("ID= '" & id_str & "'").Count > 0 Then
-                Dim newtest As String = el(i).GetElementsByTagName("td")(0).InnerText
+                Dim music_name As String = el(i).GetElementsByTagName("td")(0).InnerText
                 '取得対象譜面の種類ごとの処理
 
                 '譜面の種類のシングルかダブルかを確認し、チェック対象のリストを変える
@@ -1994,7 +1994,7 @@ Public Class Form1
 
                         If score_old < score_new Or full_old < full_new Then
                             Dim Level As String = DataTable_Fumen_List.Select("ID= '" & id_str & "'")(0).Item("Level_" & Fumen_list(ii)) & If(Is_Single = True, "' ", "''")
-                            fm2_datatable.Rows.Add(Level, Fumen_list(ii), If(Is_Single = True, ii - 1, ii), newtest, score_old, img_rank(rank_old), img_full(full_old), "→", score_new, img_rank(rank_new), img_full(full_new))
+                            fm2_datatable.Rows.Add(Level, Fumen_list(ii), If(Is_Single = True, ii - 1, ii), music_name, score_old, img_rank(rank_old), img_full(full_old), "→", score_new, img_rank(rank_new), img_full(full_new))
 
                             target.Select("ID= '" & id_str & "'")(0).Item(Fumen_list(ii) & "_Score") = el(i).GetElementsByTagName("td")(ii).GetElementsByTagName("div")(1).InnerText
                             target.Select("ID= '" & id_str & "'")(0).Item(Fumen_list(ii) & "_Rank") = GetRank(el(i).GetElementsByTagName("td")(ii).GetElementsByTagName("div")(0).GetElementsByTagName("img")(0).OuterHtml)

@@ -52,8 +52,8 @@ Module Fumen
     Public Function Load_Score_Base_List(Target_Index As Integer, Target_ID As String) As DataTable
         ' The columns are ID and Name, then Score, Rank and Full for each of the nine charts, 29
         ' in all. The field order in the file must match.
-        Dim FumenList As New DataTable("Score_Base_List")
-        With FumenList
+        Dim ScoreList As New DataTable("Score_Base_List")
+        With ScoreList
             .Columns.Add("ID", GetType(String))
             .Columns.Add("Name", GetType(String))
             .Columns.Add("bSP_Score", GetType(Integer))
@@ -96,12 +96,12 @@ Module Fumen
 
                 While Not .EndOfData
                     Dim record = .ReadFields
-                    FumenList.Rows.Add(record)
+                    ScoreList.Rows.Add(record)
                 End While
             End With
         End Using
 
-        Return FumenList
+        Return ScoreList
     End Function
 
     ' csv関連.
