@@ -41,7 +41,7 @@ Public Class GroupBox_EX
             ' The exact type name must match, so a subclass of CheckBox_EX is skipped, and so is
             ' any box captioned "ALL".
             If (ctr.GetType.ToString = "DDR_Score_Manager_For_Windows.CheckBox_EX" AndAlso
-                CType(ctr, CheckBox).Text <> "ALL") Then
+                ctr.Text <> "ALL") Then
                 CType(ctr, CheckBox).Checked = CheckBox_ALL.Checked
             End If
         Next

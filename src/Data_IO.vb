@@ -196,16 +196,14 @@ Module Data_IO
         dt.Columns.Add("Section", GetType(String))
         dt.Columns.Add("Name", GetType(String))
         dt.Columns.Add("Value", GetType(String))
-        Dim loadData As DataTable = dt
 
         Dim Section_name As String
         If System.IO.File.Exists(filepath) = False Then
             ' A missing file is created empty, and only the bare columns are returned.
             INI_CREATE_NEW_FILE(filepath)
-            Return loadData
+            Return dt
 
         Else
-            Dim enc As System.Text.Encoding = System.Text.Encoding.GetEncoding("UTF-8")
             Dim sr As New System.IO.StreamReader(filepath)
 
             While Not sr.EndOfStream
@@ -231,7 +229,7 @@ Module Data_IO
             sr.Close()
 
             '=============================================
-            Return loadData
+            Return dt
 
         End If
 
@@ -298,9 +296,7 @@ Module Data_IO
 
     Function Get_File_Names(FolderPath As String)
         ' Searches all subfolders as well, so nested files are included.
-        Dim result As String() = System.IO.Directory.GetFiles(FolderPath, "*", System.IO.SearchOption.AllDirectories)
-
-        Return result
+        Return System.IO.Directory.GetFiles(FolderPath, "*", System.IO.SearchOption.AllDirectories)
     End Function
 
     Public Class ClsIni

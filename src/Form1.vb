@@ -182,7 +182,7 @@ Public Class Form1
 
         SkillAttack_Pass = INI_DATA_READ(DT_Setting, "ACCOUNT_DATA", "SkillAttack", "")
         If SkillAttack_Pass = "" Then
-            SkillAttack_Pass = InputBox("SkillAttackのパスワードを入力してください", )
+            SkillAttack_Pass = InputBox("SkillAttackのパスワードを入力してください")
         End If
 
 
@@ -271,8 +271,7 @@ Public Class Form1
 
         For Each Row As DataRow In DataTable_Score_List.Rows
             If Row("スコア") > 0 Then
-                Dim str As String = ""
-                str = pre &
+                Dim str As String = pre &
                     Row("曲名").ToString.Replace("&", "&amp;").Replace("×", "&times;").Replace("♪", "&#9834;").Replace("†", "&dagger;").Replace("∴", "&there4;").Replace("→", "&rarr;").Replace("←", "&larr;").Replace("↓", "&darr;").Replace("↑", "&uarr;").Replace("∀", "&forall;").Replace("Δ", "&Delta;").Replace("Λ", "&Lambda;").Replace("…", "&hellip;").Replace("Ω", "&Omega;").Replace(ChrW(&H201C), "&ldquo;").Replace(ChrW(&H201D), "&rdquo;").Replace("''", "&rsquo;").Replace("""", "&quot;").Replace("²", "&sup2;").Replace("ā", "&#x101;").Replace("Æ", "&AElig;").Replace("é", "&eacute;").Replace("ñ", "&ntilde;").Replace("Ü", "&Uuml;").Replace("♥", "&HEArts;").Replace("♡", "&#9825;") & re & Row("譜面（データ用）") & conj1 & full_list(Row("フルコン（データ用）")) & conj2 & Row("スコア") & suf
                 strb.Append(str)
 
@@ -892,10 +891,8 @@ Public Class Form1
 
         Panel_Right.Controls.Add(Button_Panel_Right_Close)
 
-        Dim Color_ForeColor As New Color
-        Color_ForeColor = Color.FromArgb(255, 225, 225, 225)
-        Dim Color_BackColor As New Color
-        Color_BackColor = Color.FromArgb(255, 50, 50, 85)
+        Dim Color_ForeColor As Color = Color.FromArgb(255, 225, 225, 225)
+        Dim Color_BackColor As Color = Color.FromArgb(255, 50, 50, 85)
 
 
         Button_Panel_Right_Close.ForeColor = Color_ForeColor
@@ -940,7 +937,7 @@ Public Class Form1
 
 
         If App_Update() Then
-            Dim myProcess As Process = System.Diagnostics.Process.Start(System.IO.Path.Combine(Application.StartupPath, "DDRSMFW_UPDATE.exe"))
+            System.Diagnostics.Process.Start(System.IO.Path.Combine(Application.StartupPath, "DDRSMFW_UPDATE.exe"))
             flg_update = False
             Me.Close()
             Application.ExitThread()
@@ -982,10 +979,8 @@ Public Class Form1
             Get_Image_Bitmap()
             Set_Color_Palet()
 
-            DataTable_Fumen_List = New DataTable
             DataTable_Fumen_List = Load_Fumen_List()
 
-            DataTable_Score_Base_List(0) = New DataTable
             DataTable_Score_Base_List(0) = Load_Score_Base_List(0, DDR_CODE(0))
 
             Dim Fumen_arr() As String = {"bSP", "BSP", "DSP", "ESP", "CSP", "BDP", "DDP", "EDP", "CDP"}
@@ -1616,7 +1611,6 @@ Public Class Form1
 
     Public Sub Load_Preset(sender As Object, e As EventArgs)
         Dim file_pass As String = System.IO.Path.Combine(Application.StartupPath, "filter_setting", ComboBox_Preset.Text & ".ini")
-        DT_Filter = Nothing
         DT_Filter = New DataTable
         DT_Filter = INI_READ2(file_pass, DT_Filter)
         flg_filter = False
@@ -2016,7 +2010,7 @@ Public Class Form1
             If Row("スコア") < 900000 Then
                 Row("Skill") = 0
             Else
-                Row("Skill") = Int(CDbl((Row("スコア") - 900000) / 50000 + 1) * 100 * Row("足（データ用）")) / 100
+                Row("Skill") = Int(((Row("スコア") - 900000) / 50000 + 1) * 100 * Row("足（データ用）")) / 100
 
             End If
         Next
